@@ -1,0 +1,434 @@
+Imports System.Math
+Imports JK_Bibliotekax_4.Module_JK_Tabele
+Imports JK_Bibliotekax_4.module_jk_progres
+Imports JK_Bibliotekax_4.Module_JK_Funkcje
+Imports JK_Bibliotekax_4.Module_Komunikat
+Imports JK_Bibliotekax_4.JK_Rejestry
+Imports JK_Bibliotekax_4.JK_OPT_Import_Module
+Imports JK_Bibliotekax_4.JK_Funkcje_Graficzne
+Imports JK_Bibliotekax_4.Module_MODULE_PROGRESS
+Imports JK_Bibliotekax_4.Module_MODULE_WersjaOPT
+Imports JK_Bibliotekax_4.JK_Module_Log
+Imports JK_Bibliotekax_4.Module_JK_Produkty_Uslugi
+Imports JK_Bibliotekax_4.Module_Kontrahenci
+Imports JK_Bibliotekax_4.Module_JK_Licencja
+Imports JK_Bibliotekax_4.Module_JK_Wizyta
+Imports JK_Bibliotekax_4.JK_Wielofirmowosc_Module
+Imports JK_Bibliotekax_4.JK_Module1
+
+Public Class Form1
+    Inherits JK_Bibliotekax_4.Form_Pusta
+
+    Public Sub New()
+        InitializeComponent()
+        ' The first argument is the same text later passed to Rejestr_Odczytaj, so change both
+        ' together.
+        MyApp_Par_Dodatkowe.AddNew("Podaj NIP dla którego należy użyć kontrahenta !NIEOKREŚLONY!", "9999999991")
+        ' Read back in Wczytaj_PLIK by this exact text. The address split recognises only "0", "1"
+        ' and "-1".
+        MyApp_Par_Dodatkowe.AddNew("Typ kodowania adresu", "0")
+        MyApp_Par_Dodatkowe.AddNew("Ustawiaj formę płatności na <gotówka/przelew/kredyt>", "przelew")
+        JK_Dodaj_Handler_MouseEnter_Leave(Me)
+        _Wspolpraca_Z_Optima = True
+        _Sprawdzac_Wersje = True
+        Ustal_Connection(Me, True, "KB;KP", True)
+        ' End stops the whole process from inside the constructor, before the form is shown, when
+        ' Tag is False.
+        If Me.Tag = False Then End
+    End Sub
+
+    Private Sub Form1_Load(sender As Object, e As EventArgs) Handles Me.Load
+        SS_Dolny.Visible = True
+        SS_Gorny.Visible = True
+
+        demo = _Czy_Wersja_Demo
+
+        Dim t As String = JK_Kr(JK_Kr(Now.ToString & CInt(12345), True), True)
+        Rejestr_Zapisz("Parametry2", t, False)
+
+        Me.Text = "Import VAT z Circle K [" & _Licencja_Wersja & " ver." & My.Application.Info.Version.ToString & "]"
+
+
+        JK_OPT_Wielofirmowosc(Me)
+        My.Application.DoEvents()
+        _Nip_Nieokreslony = Rejestr_Odczytaj("Podaj NIP dla którego należy użyć kontrahenta !NIEOKREŚLONY!", False).ToString.Trim
+
+        _load = False
+        TSL_Status.Visible = True
+        TSL_Status.Text = ""
+
+    End Sub
+
+    ''' <summary>
+    ''' Reads the chosen XML as plain text, cuts it into &lt;R&gt; rows and turns each row into an
+    ''' ArrayList of field values in tag order, collected in tbl_Faktury. The import button is
+    ''' enabled only when the whole file was read without a decoding error.
+    ''' </summary>
+    Sub Wczytaj_PLIK()
+        liczba_faktur = 0
+
+        Button_Zapisz.Text = "Rozpocznij import"
+
+        _DataTable = New DataTable
+
+        Button_Zapisz.Enabled = False
+
+        OpenFileDialog1.Filter = "Plik: SmartTax JPK VAT Export|*.xml"
+        OpenFileDialog1.FileName = "*.xml"
+        OpenFileDialog1.ShowDialog()
+        Me.Refresh()
+        ' Previous rows are dropped before the cancel check and the import button was disabled
+        ' above, so cancelling leaves nothing to import.
+        tbl_Faktury = New ArrayList
+        Dim Tag_wyjscie As Boolean = False
+        ' The file name was preset to "*.xml", so it is still "*.xml" when the dialog was
+        ' cancelled.
+        If OpenFileDialog1.FileName <> "*.xml" Then
+            JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
+            Try
+                Dim myEncoding As System.Text.Encoding
+                myEncoding = System.Text.Encoding.GetEncoding("Windows-1250")
+                ' The reader uses its default UTF-8 decoding with byte-order-mark detection.
+                Dim sr As New System.IO.StreamReader(OpenFileDialog1.FileName)
+                Dim _text As String
+                Try
+                    _text = sr.ReadToEnd()
+
+
+                    ' Empty or self-closing C3 elements would fail the content check below and
+                    ' leave the row without its three address entries. " , " trims to ",", which
+                    ' in comma mode gives an empty postal code, city and street.
+                    _text = _text.Replace("<C3/>", "<C3> , </C3>").Replace("<C3></C3>", "<C3> , </C3>")
+
+                    ' Same reason for C1: an empty value would be skipped and shift every later
+                    ' entry, so it is stored as "BRAKDANYCH".
+                    _text = _text.Replace("<C1/>", "<C1>BRAKDANYCH</C1>").Replace("<C1></C1>", "<C1>BRAKDANYCH</C1>")
+                    Dim _TypKodowaniaAdresu As String = Rejestr_Odczytaj("Typ kodowania adresu", False).ToString.Trim
+                    Dim _czy_tns_jest As Boolean = InStr(_text, "<tns:") > 0
+                    Dim _czy_nsvat_jest As Boolean = InStr(_text, "<nsvat:") > 0
+
+                    Dim licznik As Integer = 0
+                    While True
+                        Dim wiwrsz As New ArrayList
+                        licznik += 1
+                        JK_Progres.Label.Text = "Wczytywanie faktur: " + CStr(licznik)
+                        If InStr(_text, "<R>") > 0 Then
+                            ' Keeps the text from one character before the first "<R>", discarding
+                            ' anything before that row.
+                            _text = Mid(_text, InStr(_text, "<R>") - 1).Trim
+                            If _text <> "" Then
+                                Try
+                                    My.Application.DoEvents()
+
+                                    Dim _don As Integer
+
+                                    Dim Wiersz As String
+                                    ' Zero or -1 when no "</R>" follows, which ends the read. The
+                                    ' row text stops just before the closing tag.
+                                    _don = InStr(_text, "</R>") - 1
+                                    If _don > 0 Then
+                                        Wiersz = Mid(_text, 1, _don).Trim
+                                        ' The rest starts at the ">" of "</R>"; the next pass cuts
+                                        ' that off at the next "<R>".
+                                        _text = Mid(_text, _don + Len("</R>")).Trim
+
+                                        ' Each pass consumes one "<...>" tag. Opening tags with a
+                                        ' listed name add their text. The row's own R tag, closing
+                                        ' tags and other tags fall to Case Else, so entries appear
+                                        ' in the order the tags occur in the row.
+                                        While True
+                                            Dim Tag As String
+                                            Dim tekst As String
+
+                                            Dim gdzie As Integer
+                                            gdzie = InStr(Wiersz, "<")
+                                            If gdzie > 0 Then
+                                                Wiersz = Mid(Wiersz, gdzie + Len("<"))
+                                                gdzie = InStr(Wiersz, ">")
+                                                ' A "<" with no later ">" makes Mid throw here,
+                                                ' which aborts the whole load as a decoding error.
+                                                Tag = Mid(Wiersz, 1, gdzie - 1).Trim
+                                                tekst = Mid(Wiersz, gdzie + 1).Trim
+                                                Dim dowhere As Object
+                                                dowhere = InStr(tekst, "</")
+                                                ' Elements with no text before the next "</" add
+                                                ' nothing. Each row's entry count and positions
+                                                ' therefore depend on every listed tag having text.
+                                                If dowhere > 1 Then
+                                                    tekst = Mid(tekst, 1, dowhere - 1).Trim
+                                                    If InStr(tekst, "<![CDATA[") > 0 Then
+                                                        tekst = tekst.Replace("<![CDATA[", "").Replace("]]>", "")
+                                                        tekst = tekst.Trim
+
+                                                    End If
+                                                    Select Case Tag
+                                                        Case "C1"
+                                                            wiwrsz.Add(tekst)
+                                                        Case "C2"
+                                                            wiwrsz.Add(tekst)
+                                                        Case "C3"
+                                                            '3 dla europy, 4 dla polski, 5 dla usakanady - kod "XXXXXXXX XXXXX ULICA xx/xx CITY, Alabama, United State of America " 
+                                                            oo()
+                                                            ' In modes "0", "1" and "-1", and for BRAK, every
+                                                            ' path adds exactly three entries: postal code, city
+                                                            ' and street. Parsing that fails part way is padded
+                                                            ' with "". Any other mode value adds no address
+                                                            ' entries at all.
+                                                            Try
+                                                                ' BRAK in any letter case means no address: postal
+                                                                ' code and city stay empty and the text itself is
+                                                                ' the street entry.
+                                                                If tekst.ToUpper <> "BRAK" Then
+                                                                    Dim liczba_dodanych As Integer = 0
+
+                                                                    If _TypKodowaniaAdresu = "0" Then 'z przecinkami
+                                                                        If InStr(tekst, ",") = 0 Then 'tryb RC or Hintel
+                                                                            Dim _kod As String = ""
+                                                                            Try
+                                                                                ' Without a comma, the first six characters form the
+                                                                                ' first entry and the next word the second, e.g.
+                                                                                ' "00-950 WARSZAWA UL. POLNA 1" gives "00-950",
+                                                                                ' "WARSZAWA", "UL. POLNA 1".
+                                                                                _kod = Mid(tekst, 1, 6).Trim
+                                                                                wiwrsz.Add(_kod) 'POSTION
+                                                                                liczba_dodanych += 1
+                                                                                _kod = Mid(tekst.Trim, 7).Trim
+                                                                                ' If the remainder has no space, the second entry is
+                                                                                ' "" and the third becomes the whole text.
+                                                                                _kod = Mid(_kod, 1, InStr(_kod.Trim, " "c)).Trim
+                                                                                wiwrsz.Add(_kod) 'KOD
+                                                                                liczba_dodanych += 1
+                                                                                Dim _zn As String = _kod
+                                                                                ' The third entry starts after the first occurrence
+                                                                                ' of the second entry anywhere in the text.
+                                                                                _kod = Mid(tekst, InStr(tekst, _zn) + _zn.Length).Trim
+                                                                                wiwrsz.Add(_kod) 'NAZWA
+                                                                            Catch ex As Exception
+                                                                                If liczba_dodanych = 0 Then
+                                                                                    wiwrsz.Add("") 'KOD POCZTOWY
+                                                                                    wiwrsz.Add("") 'MIASTO
+                                                                                    wiwrsz.Add(_kod)
+                                                                                ElseIf liczba_dodanych = 1 Then
+                                                                                    wiwrsz.Add("") 'MIASTO
+                                                                                    wiwrsz.Add(_kod)
+                                                                                Else
+                                                                                    wiwrsz.Add(_kod)
+                                                                                End If
+                                                                            End Try
+                                                                        Else
+                                                                            Dim _kod As String = ""
+                                                                            Try
+                                                                                ' With a comma, the street comes before it and
+                                                                                ' "postal city" after, e.g. "UL. POLNA 1, 00-950
+                                                                                ' WARSZAWA" gives "00-950", "WARSZAWA", "UL. POLNA
+                                                                                ' 1" in that order. Only the first comma counts.
+                                                                                _kod = Mid(tekst, InStr(tekst, ",") + 1).Trim
+                                                                                _kod = Mid(_kod, 1, InStr(_kod, " ")).Trim
+                                                                                wiwrsz.Add(_kod) 'KOD POCZTOWY
+                                                                                liczba_dodanych += 1
+
+                                                                                _kod = Mid(tekst, InStr(tekst, ",") + 1).Trim
+                                                                                _kod = Mid(_kod, InStr(_kod, " ")).Trim
+                                                                                wiwrsz.Add(_kod) 'MIASTO
+                                                                                liczba_dodanych += 1
+
+                                                                                _kod = Mid(tekst, 1, InStr(tekst, ",") - 1).Trim
+                                                                                wiwrsz.Add(_kod) 'ULICA
+                                                                            Catch ex As Exception
+
+                                                                                If liczba_dodanych = 0 Then
+                                                                                    wiwrsz.Add("") 'KOD POCZTOWY
+                                                                                    wiwrsz.Add("") 'MIASTO
+                                                                                    wiwrsz.Add(_kod)
+                                                                                ElseIf liczba_dodanych = 1 Then
+                                                                                    wiwrsz.Add("") 'MIASTO
+                                                                                    wiwrsz.Add(_kod)
+                                                                                Else
+                                                                                    wiwrsz.Add(_kod)
+                                                                                End If
+
+                                                                            End Try
+                                                                        End If
+                                                                    ElseIf _TypKodowaniaAdresu = "1" Then 'bez przecinkow
+                                                                        Dim _kod As String = ""
+
+                                                                        Try
+                                                                            ' Caret format is "street^postal^city", e.g. "UL.
+                                                                            ' POLNA 1^00-950^WARSZAWA" gives "00-950",
+                                                                            ' "WARSZAWA", "UL. POLNA 1". With no caret, Mid gets
+                                                                            ' length -1 and throws, so the catch stores "", ""
+                                                                            ' and the whole text.
+                                                                            _kod = Mid(tekst, InStr(tekst.Trim, "^") + 1).Trim
+                                                                            _kod = Mid(_kod, 1, InStr(_kod.Trim, "^") - 1).Trim
+                                                                            wiwrsz.Add(_kod) 'KOD POCZTOWY
+                                                                            liczba_dodanych += 1
+                                                                            _kod = Mid(tekst, InStrRev(tekst, "^") + 1).Trim
+                                                                            wiwrsz.Add(_kod) 'MIASTO
+                                                                            liczba_dodanych += 1
+                                                                            _kod = Mid(tekst, 1, InStr(tekst, "^") - 1).Trim
+                                                                            wiwrsz.Add(_kod) 'ULICA
+                                                                        Catch ex As Exception
+
+                                                                            If liczba_dodanych = 0 Then
+                                                                                wiwrsz.Add("") 'KOD POCZTOWY
+                                                                                wiwrsz.Add("") 'MIASTO
+                                                                                wiwrsz.Add(_kod)
+                                                                            ElseIf liczba_dodanych = 1 Then
+                                                                                wiwrsz.Add("") 'MIASTO
+                                                                                wiwrsz.Add(_kod)
+                                                                            Else
+                                                                                wiwrsz.Add(_kod)
+                                                                            End If
+                                                                        End Try
+                                                                    ElseIf _TypKodowaniaAdresu = "-1" Then
+                                                                        wiwrsz.Add("") 'KOD POCZTOWY
+                                                                        wiwrsz.Add("") 'MIASTO
+                                                                        wiwrsz.Add(tekst) 'ULICA
+                                                                    End If
+
+
+                                                                Else
+                                                                    wiwrsz.Add("") 'KOD POCZTOWY
+                                                                    wiwrsz.Add("") 'MIASTO
+                                                                    wiwrsz.Add(tekst)
+                                                                End If
+                                                            Catch ex As Exception
+                                                                wiwrsz.Add("") 'KOD POCZTOWY
+                                                                wiwrsz.Add("") 'MIASTO
+                                                                wiwrsz.Add(tekst)
+                                                            End Try
+
+
+                                                        Case "C4"
+                                                            '4 dla polski
+                                                            wiwrsz.Add(tekst)
+                                                        Case "C5"
+                                                            '5 dla usa kanady
+                                                            wiwrsz.Add(tekst)
+                                                        Case "C8"
+                                                            ' 8 - nip
+                                                            wiwrsz.Add(tekst)
+                                                        Case "C9"
+                                                            '9 - tresc produktu
+                                                            wiwrsz.Add(tekst)
+                                                        Case "C10"
+                                                            '10 - liczba sztuk
+                                                            wiwrsz.Add(tekst)
+                                                        Case "C11"
+                                                            wiwrsz.Add(tekst)
+                                                        Case "C12"
+                                                            '12 - VAT% dla produktu - xxx
+                                                            wiwrsz.Add(tekst)
+                                                        Case "C13"
+                                                            '13 - kwota dla produktu - xxx
+                                                            wiwrsz.Add(tekst)
+                                                        ' K_21 adds two entries, its text and an Integer 0,
+                                                        ' so later positions in the row count it twice.
+                                                        Case "K_21"
+                                                            wiwrsz.Add(tekst)
+                                                            wiwrsz.Add(0)
+                                                        Case Else
+                                                            Dim jk00 As Object = 0
+
+                                                    End Select
+                                                Else
+                                                    Dim ksiemnr As Object = Tag
+
+                                                    oo()
+                                                End If
+
+                                            Else
+                                                Exit While
+                                            End If
+
+
+
+                                        End While
+
+                                    Else
+                                        Exit While
+                                    End If
+                                Catch ex As Exception
+                                    JK_Progres_Ukryj(JK_Progres)
+                                    JK_Komunikat(_Tlo.JK_Komunikat_Czerwone, _Ikona.Error_16x16, "Błąd dekodowania danych w pliku!", "|" & ex.Message)
+                                    Button_Zapisz.Text = "Rozpocznij import"
+                                    ' One bad row stops the whole load. Rows already collected
+                                    ' stay in tbl_Faktury, but the import button remains disabled.
+                                    Tag_wyjscie = True
+                                End Try
+                                If Tag_wyjscie = True Then Exit While
+
+                                tbl_Faktury.Add(wiwrsz)
+                                liczba_faktur += 1
+                            Else
+                                Exit While
+                            End If
+                        Else
+                            Exit While
+                        End If
+                    End While
+
+                    If Tag_wyjscie = True Then
+                        JK_Progres_Ukryj(JK_Progres)
+                        Exit Sub
+                    End If
+
+                    Button_Zapisz.Text = "Rozpocznij import, liczba faktur: " & CStr(liczba_faktur)
+                    Button_Zapisz.Refresh()
+                    Button_Zapisz.Enabled = True
+
+                    My.Application.DoEvents()
+                Catch ex As Exception
+                    JK_Progres_Ukryj(JK_Progres)
+                    JK_Komunikat(_Tlo.JK_Komunikat_Czerwone, _Ikona.Error_16x16, "Błąd dekodowania danych w pliku!", ex.Message)
+                    Button_Zapisz.Text = "Rozpocznij import"
+                End Try
+                sr.Close()
+            Catch ex As Exception
+                JK_Progres_Ukryj(JK_Progres)
+                JK_Komunikat(_Tlo.JK_Komunikat_Czerwone, _Ikona.Error_16x16, "Błąd odczytu pliku!", ex.Message)
+                Button_Zapisz.Text = "Rozpocznij import"
+            End Try
+            JK_Progres_Ukryj(JK_Progres)
+        End If
+
+    End Sub
+
+    Private Sub Button_Wczytaj_Click(sender As Object, e As EventArgs) Handles Button_Wczytaj.Click
+        Wczytaj_PLIK()
+    End Sub
+
+
+    Private Sub Button_Zapisz_Click(sender As Object, e As EventArgs) Handles Button_Zapisz.Click
+        Zapisz_PLIK()
+    End Sub
+
+    Private Sub ComboBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
+        ' The database switch runs only when _Licencja_WersjaNr is above 1; otherwise a new
+        ' selection changes nothing here.
+        If _Licencja_WersjaNr > 1 Then
+            Dim skrot As String() = ComboBox_Bazy_Wielofirmowosc.Text.Split(CChar(";"))
+            ' The combo text is split on ";" and its second part becomes Initial Catalog, e.g.
+            ' "Firma ABC;BazaABC" gives Initial Catalog=BazaABC. Text with no ";" makes skrot(1)
+            ' throw.
+            Dim Connection_Baza_Text As String = "Data Source=" & _Serwer & ";Initial Catalog=" & skrot(1) & ";" & IIf(_Serwer_Integrated_Security, "Integrated Security=True", "user id=" & _Serwer_User & ";password=" & _Serwer_Haslo).ToString
+            Try
+                ' Any error from closing the previous connection is ignored, so the switch goes on
+                ' even when none was open.
+                Connection_Baza.Close()
+            Catch ex As Exception
+            End Try
+            Connection_Baza = New SqlClient.SqlConnection(Connection_Baza_Text)
+            Connection_Baza.Open()
+
+            ' The command is rebuilt so later queries run against the newly chosen database.
+            ' CommandTimeout is in seconds.
+            Tabela_WykonajPolecenie_Baza_Command = New SqlClient.SqlCommand
+            Tabela_WykonajPolecenie_Baza_Command.Connection = Connection_Baza
+            Tabela_WykonajPolecenie_Baza_Command.CommandTimeout = 15
+            Tabela_WykonajPolecenie_Baza_Command.CommandType = CommandType.Text
+
+            Tabeal_STAT()
+        End If
+    End Sub
+End Class
