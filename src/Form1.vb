@@ -19,6 +19,13 @@ Imports JK_Bibliotekax_4.JK_Module1
 Public Class Form1
     Inherits JK_Bibliotekax_4.Form_Pusta
 
+    Public demo As Boolean
+    Public _load As Boolean
+    Public _Nip_Nieokreslony As String
+    Public liczba_faktur As Integer
+    Public tbl_Faktury As ArrayList
+    Public _DataTable As DataTable
+
     Public Sub New()
         InitializeComponent()
         ' The first argument is the same text later passed to Rejestr_Odczytaj, so change both
@@ -392,6 +399,75 @@ Public Class Form1
             JK_Progres_Ukryj(JK_Progres)
         End If
 
+    End Sub
+
+    ''' <summary>
+    ''' Writes each loaded invoice into the company's sales VAT register: one CDN.VatNag entry with one
+    ''' CDN.VatTab line, the buyer found by NIP, created or replaced by !NIEOKREŚLONY! as the radio
+    ''' buttons say. The demo imports only the first 5 invoices.
+    ''' </summary>
+    Sub Zapisz_PLIK()
+        Dim inv As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+        Dim zaimportowane As Integer = 0
+        Dim zalozeni As Integer = 0
+        Dim forma As Object = DBNull.Value
+        Dim nazwa_formy As String = Rejestr_Odczytaj("Ustawiaj formę płatności na <gotówka/przelew/kredyt>", False).ToString.Trim
+        If Formy_Platnosci.ContainsKey(nazwa_formy) Then forma = Formy_Platnosci(nazwa_formy)
+        Dim cmd As SqlClient.SqlCommand = Tabela_WykonajPolecenie_Baza_Command
+        JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
+        Try
+            For Each wiersz As ArrayList In tbl_Faktury
+                If demo And zaimportowane = 5 Then Exit For
+                JK_Progres.Label.Text = "Import faktur: " & CStr(zaimportowane + 1) & " z " & CStr(liczba_faktur)
+                My.Application.DoEvents()
+
+                Dim nip As String = wiersz(7).ToString.Replace("-", "").Replace(" ", "")
+                Dim podmiot As Object = _Nieokreslony_ID
+                cmd.Parameters.Clear()
+                If nip <> "" And nip <> _Nip_Nieokreslony.Replace("-", "").Replace(" ", "") Then
+                    cmd.CommandText = "SELECT Knt_KntId FROM CDN.Kontrahenci WHERE REPLACE(REPLACE(Knt_Nip, '-', ''), ' ', '') = @nip"
+                    cmd.Parameters.AddWithValue("@nip", nip)
+                    Dim znaleziony As Object = cmd.ExecuteScalar()
+                    If znaleziony IsNot Nothing Then
+                        podmiot = znaleziony
+                    ElseIf RadioButton1.Checked Then
+                        cmd.CommandText = "INSERT INTO CDN.Kontrahenci (Knt_Kod, Knt_Nip, Knt_Nazwa1, Knt_KodPocztowy, Knt_Miasto, Knt_Ulica) VALUES (@nip, @nip, @nazwa, @kod, @miasto, @ulica); SELECT SCOPE_IDENTITY()"
+                        cmd.Parameters.AddWithValue("@nazwa", wiersz(0))
+                        cmd.Parameters.AddWithValue("@kod", wiersz(2))
+                        cmd.Parameters.AddWithValue("@miasto", wiersz(3))
+                        cmd.Parameters.AddWithValue("@ulica", wiersz(4))
+                        podmiot = cmd.ExecuteScalar()
+                        zalozeni += 1
+                    End If
+                    cmd.Parameters.Clear()
+                End If
+
+                Dim netto As Decimal = Decimal.Parse(wiersz(10), inv)
+                cmd.CommandText = "INSERT INTO CDN.VatNag (VaN_Typ, VaN_Dokument, VaN_DataWys, VaN_DataOpe, VaN_PodmiotID, VaN_FPlId, VaN_Opis) VALUES (2, @dokument, @wys, @ope, @podmiot, @forma, @opis); " &
+                    "INSERT INTO CDN.VatTab (VaT_VaNID, VaT_Stawka, VaT_Netto, VaT_VAT) VALUES (SCOPE_IDENTITY(), @stawka, @netto, @vat)"
+                cmd.Parameters.AddWithValue("@dokument", wiersz(1))
+                cmd.Parameters.AddWithValue("@wys", Date.ParseExact(wiersz(5), "yyyy-MM-dd", inv))
+                cmd.Parameters.AddWithValue("@ope", Date.ParseExact(wiersz(6), "yyyy-MM-dd", inv))
+                cmd.Parameters.AddWithValue("@podmiot", podmiot)
+                cmd.Parameters.AddWithValue("@forma", forma)
+                cmd.Parameters.AddWithValue("@opis", wiersz(8))
+                cmd.Parameters.AddWithValue("@stawka", Decimal.Parse(wiersz(11), inv))
+                cmd.Parameters.AddWithValue("@netto", netto)
+                cmd.Parameters.AddWithValue("@vat", Decimal.Parse(wiersz(12), inv) - netto)
+                cmd.ExecuteNonQuery()
+                cmd.Parameters.Clear()
+                zaimportowane += 1
+            Next
+        Catch ex As Exception
+            cmd.Parameters.Clear()
+            JK_Progres_Ukryj(JK_Progres)
+            JK_Komunikat(_Tlo.JK_Komunikat_Czerwone, _Ikona.Error_16x16, "Błąd importu!", "Zaimportowano faktur: " & CStr(zaimportowane) & "|" & ex.Message)
+            Exit Sub
+        End Try
+        JK_Progres_Ukryj(JK_Progres)
+        JK_Komunikat(_Tlo.JK_Komunikat_Zielone, _Ikona.OK_16x16, "Import zakończony",
+                     "Zaimportowano faktur: " & CStr(zaimportowane) & "|Założono kontrahentów: " & CStr(zalozeni) &
+                     IIf(demo And zaimportowane < liczba_faktur, "|Wersja DEMO: importowanych jest tylko 5 pierwszych faktur.", "").ToString)
     End Sub
 
     Private Sub Button_Wczytaj_Click(sender As Object, e As EventArgs) Handles Button_Wczytaj.Click
