@@ -98,7 +98,6 @@ Public Class Form1Testy
     <Theory>
     <InlineData("0", "UL. POLNA 1, 00-950 WARSZAWA", "00-950", "WARSZAWA", "UL. POLNA 1")>
     <InlineData("0", "00-950 WARSZAWA UL. POLNA 1", "00-950", "WARSZAWA", "UL. POLNA 1")>
-    <InlineData("1", "UL. POLNA 1^00-950^WARSZAWA", "00-950", "WARSZAWA", "UL. POLNA 1")>
     <InlineData("-1", "UL. POLNA 1, 00-950 WARSZAWA", "", "", "UL. POLNA 1, 00-950 WARSZAWA")>
     <InlineData("1", "Brak", "", "", "Brak")>
     Public Sub Adres_dzielony_wedlug_typu_kodowania(typ As String, adres As String, kod As String, miasto As String, ulica As String)
@@ -155,5 +154,30 @@ Public Class Form1Testy
                End Sub)
         Assert.Equal(5, S.Sql("SELECT COUNT(*) FROM CDN.VatNag WHERE VaN_Dokument LIKE @p0", "D/%")(0))
         Assert.Null(S.Sql("SELECT VaN_VaNID FROM CDN.VatNag WHERE VaN_Dokument = @p0", "D/6"))
+    End Sub
+
+    <Fact>
+    Public Sub Opcje_zapisuja_parametr_w_rejestrze()
+        Rejestr_Zapisz("Typ kodowania adresu", "0", False)
+        Dim wartosc = Function(f As JK_ImportVAT_CircleK.Form1) f.Tabela_Opcji.Rows.Cast(Of DataGridViewRow).Single(Function(w) w.Cells(0).Value = "Typ kodowania adresu").Cells(1)
+        S.NaUI(Sub()
+                   Using f = Start()
+                       f.TSL_Opcje.PerformClick()
+                       Assert.True(f._Form_Opcje.Visible)
+                       wartosc(f).Value = "1"
+                       f.Button_Opcje_Zapisz.PerformClick()
+                       Assert.False(f._Form_Opcje.Visible)
+                       Wczytaj(f, Wiersz("O/1", "1111111111", "UL. POLNA 1^00-950^WARSZAWA"))
+                       Dim w As ArrayList = f.tbl_Faktury(0)
+                       Assert.Equal({"00-950", "WARSZAWA", "UL. POLNA 1"}, {w(2), w(3), w(4)})
+                   End Using
+                   Using f = Start()
+                       f.TSL_Opcje.PerformClick()
+                       Assert.Equal("1", wartosc(f).Value)
+                       wartosc(f).Value = "-1"
+                       f.Button_Opcje_Anuluj.PerformClick()
+                   End Using
+               End Sub)
+        Assert.Equal("1", Rejestr_Odczytaj("Typ kodowania adresu", False))
     End Sub
 End Class
