@@ -95,6 +95,19 @@ Public Class Form1Testy
                End Sub)
     End Sub
 
+    <Fact>
+    Public Sub Blad_importu_zatrzymuje_import_i_pokazuje_komunikat()
+        S.NaUI(Sub()
+                   Using f = Start()
+                       Wczytaj(f, Wiersz("E/1", "9999999991"), Wiersz("E/2", "9999999991", netto:="sto"), Wiersz("E/3", "9999999991"))
+                       Dim tekst = Komunikat(AddressOf f.Button_Zapisz.PerformClick)
+                       Assert.StartsWith("Błąd importu!|Zaimportowano faktur: 1", tekst)
+                   End Using
+               End Sub)
+        Assert.NotNull(S.Sql("SELECT VaN_VaNID FROM CDN.VatNag WHERE VaN_Dokument = @p0", "E/1"))
+        Assert.Null(S.Sql("SELECT VaN_VaNID FROM CDN.VatNag WHERE VaN_Dokument = @p0", "E/3"))
+    End Sub
+
     <Theory>
     <InlineData("0", "UL. POLNA 1, 00-950 WARSZAWA", "00-950", "WARSZAWA", "UL. POLNA 1")>
     <InlineData("0", "00-950 WARSZAWA UL. POLNA 1", "00-950", "WARSZAWA", "UL. POLNA 1")>
