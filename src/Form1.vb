@@ -423,9 +423,9 @@ Public Class Form1
 
                 Dim nip As String = wiersz(7).ToString.Replace("-", "").Replace(" ", "")
                 Dim podmiot As Object = _Nieokreslony_ID
-                cmd.Parameters.Clear()
                 If nip <> "" And nip <> _Nip_Nieokreslony.Replace("-", "").Replace(" ", "") Then
                     cmd.CommandText = "SELECT Knt_KntId FROM CDN.Kontrahenci WHERE REPLACE(REPLACE(Knt_Nip, '-', ''), ' ', '') = @nip"
+                    cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@nip", nip)
                     Dim znaleziony As Object = cmd.ExecuteScalar()
                     If znaleziony IsNot Nothing Then
@@ -439,12 +439,12 @@ Public Class Form1
                         podmiot = cmd.ExecuteScalar()
                         zalozeni += 1
                     End If
-                    cmd.Parameters.Clear()
                 End If
 
                 Dim netto As Decimal = Decimal.Parse(wiersz(10), inv)
                 cmd.CommandText = "INSERT INTO CDN.VatNag (VaN_Typ, VaN_Dokument, VaN_DataWys, VaN_DataOpe, VaN_PodmiotID, VaN_FPlId, VaN_Opis) VALUES (2, @dokument, @wys, @ope, @podmiot, @forma, @opis); " &
                     "INSERT INTO CDN.VatTab (VaT_VaNID, VaT_Stawka, VaT_Netto, VaT_VAT) VALUES (SCOPE_IDENTITY(), @stawka, @netto, @vat)"
+                cmd.Parameters.Clear()
                 cmd.Parameters.AddWithValue("@dokument", wiersz(1))
                 cmd.Parameters.AddWithValue("@wys", Date.ParseExact(wiersz(5), "yyyy-MM-dd", inv))
                 cmd.Parameters.AddWithValue("@ope", Date.ParseExact(wiersz(6), "yyyy-MM-dd", inv))
@@ -455,11 +455,9 @@ Public Class Form1
                 cmd.Parameters.AddWithValue("@netto", netto)
                 cmd.Parameters.AddWithValue("@vat", Decimal.Parse(wiersz(12), inv) - netto)
                 cmd.ExecuteNonQuery()
-                cmd.Parameters.Clear()
                 zaimportowane += 1
             Next
         Catch ex As Exception
-            cmd.Parameters.Clear()
             JK_Progres_Ukryj(JK_Progres)
             JK_Komunikat(_Tlo.JK_Komunikat_Czerwone, _Ikona.Error_16x16, "Błąd importu!", "Zaimportowano faktur: " & CStr(zaimportowane) & "|" & ex.Message)
             Exit Sub

@@ -7,6 +7,7 @@
 Module Program
     Private DataFolder As String
     Private ReadOnly CreateLock As New Object
+    Private ReadOnly Collation As Byte() = {&H15, &H4, &HD0, 0, 0} ' Polish_CI_AS
 
     Sub Main(args As String())
         CultureInfo.DefaultThreadCurrentCulture = CultureInfo.InvariantCulture
@@ -117,8 +118,7 @@ Module Program
             db.CreateFunction("SCOPE_IDENTITY", Function() SQLitePCL.raw.sqlite3_last_insert_rowid(db.Handle))
             EnvChange(o, 1, name, "master")
             Token(o, &HE3, Sub(w)
-                               w.Write(CByte(7)) : w.Write(CByte(5)) ' collation: Polish_CI_AS
-                               w.Write(New Byte() {&H15, &H4, &HD0, 0, 0}) : w.Write(CByte(0))
+                               w.Write(CByte(7)) : w.Write(CByte(5)) : w.Write(Collation) : w.Write(CByte(0))
                            End Sub)
             EnvChange(o, 4, CStr(packetSize), "4096")
             Token(o, &HAD, Sub(w)
@@ -197,7 +197,7 @@ Module Program
                 Using cmd = db.CreateCommand()
                     cmd.CommandText = statement
                     For Each p In params
-                        If statement.Contains(p.ParameterName, StringComparison.OrdinalIgnoreCase) Then cmd.Parameters.AddWithValue(p.ParameterName, p.Value)
+                        cmd.Parameters.AddWithValue(p.ParameterName, p.Value)
                     Next
                     Using reader = cmd.ExecuteReader()
                         If reader.FieldCount > 0 Then
@@ -253,6 +253,7 @@ Module Program
                        If(decl.Contains("DATE"), "D", If(decl.Contains("REAL") OrElse decl.Contains("FLOA") OrElse decl.Contains("DOUB"), "F", "S"))))
         Next
         Dim rows As New List(Of Object())
+        Dim scales(n - 1) As Byte
         While reader.Read()
             Dim row(n - 1) As Object
             reader.GetValues(row)
@@ -260,7 +261,9 @@ Module Program
                 If row(i) Is DBNull.Value Then Continue For
                 Select Case kinds(i)
                     Case "I" : row(i) = Convert.ToInt32(row(i))
-                    Case "M" : row(i) = Convert.ToDecimal(row(i))
+                    Case "M"
+                        row(i) = Convert.ToDecimal(row(i))
+                        scales(i) = Math.Max(scales(i), CDec(row(i)).Scale)
                     Case "D" : row(i) = Convert.ToDateTime(row(i))
                     Case "F" : row(i) = Convert.ToDouble(row(i))
                     Case Else : row(i) = Convert.ToString(row(i))
@@ -268,12 +271,6 @@ Module Program
             Next
             rows.Add(row)
         End While
-        Dim scales(n - 1) As Byte
-        For Each row In rows
-            For i = 0 To n - 1
-                If TypeOf row(i) Is Decimal Then scales(i) = Math.Max(scales(i), CDec(row(i)).Scale)
-            Next
-        Next
         o.Write(CByte(&H81)) : o.Write(CUShort(n))
         For i = 0 To n - 1
             o.Write(0) : o.Write(CUShort(1)) ' user type, nullable
@@ -282,7 +279,7 @@ Module Program
                 Case "M" : o.Write(New Byte() {&H6A, 17, 38, scales(i)})
                 Case "D" : o.Write(New Byte() {&H6F, 8})
                 Case "F" : o.Write(New Byte() {&H6D, 8})
-                Case Else : o.Write(CByte(&HE7)) : o.Write(CUShort(8000)) : o.Write(New Byte() {&H15, &H4, &HD0, 0, 0})
+                Case Else : o.Write(CByte(&HE7)) : o.Write(CUShort(8000)) : o.Write(Collation)
             End Select
             BVarChar(o, reader.GetName(i))
         Next
