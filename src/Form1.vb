@@ -102,14 +102,14 @@ Public Class Form1
                     _text = sr.ReadToEnd()
 
 
-                    ' Empty or self-closing C3 elements would fail the content check below and
-                    ' leave the row without its three address entries. " , " trims to ",", which
+                    ' Empty or self-closing C3 elements are given " , ", which trims to ",", and
                     ' in comma mode gives an empty postal code, city and street.
                     _text = _text.Replace("<C3/>", "<C3> , </C3>").Replace("<C3></C3>", "<C3> , </C3>")
 
-                    ' Same reason for C1: an empty value would be skipped and shift every later
-                    ' entry, so it is stored as "BRAKDANYCH".
+                    ' An empty C1 is stored as "BRAKDANYCH".
                     _text = _text.Replace("<C1/>", "<C1>BRAKDANYCH</C1>").Replace("<C1></C1>", "<C1>BRAKDANYCH</C1>")
+                    ' Other self-closing elements are read as empty ones.
+                    _text = System.Text.RegularExpressions.Regex.Replace(_text, "<(\w+)\s*/>", "<$1></$1>")
                     Dim _TypKodowaniaAdresu As String = Rejestr_Odczytaj("Typ kodowania adresu", False).ToString.Trim
                     Dim _czy_tns_jest As Boolean = InStr(_text, "<tns:") > 0
                     Dim _czy_nsvat_jest As Boolean = InStr(_text, "<nsvat:") > 0
@@ -158,10 +158,10 @@ Public Class Form1
                                                 tekst = Mid(Wiersz, gdzie + 1).Trim
                                                 Dim dowhere As Object
                                                 dowhere = InStr(tekst, "</")
-                                                ' Elements with no text before the next "</" add
-                                                ' nothing. Each row's entry count and positions
-                                                ' therefore depend on every listed tag having text.
-                                                If dowhere > 1 Then
+                                                ' A listed element with no text before its "</"
+                                                ' adds an empty entry, so later entries keep their
+                                                ' positions in the row.
+                                                If dowhere > 0 Then
                                                     tekst = Mid(tekst, 1, dowhere - 1).Trim
                                                     If InStr(tekst, "<![CDATA[") > 0 Then
                                                         tekst = tekst.Replace("<![CDATA[", "").Replace("]]>", "")
@@ -235,7 +235,7 @@ Public Class Form1
                                                                                 liczba_dodanych += 1
 
                                                                                 _kod = Mid(tekst, InStr(tekst, ",") + 1).Trim
-                                                                                _kod = Mid(_kod, InStr(_kod, " ")).Trim
+                                                                                _kod = Mid(_kod, InStr(_kod, " ") + 1).Trim
                                                                                 wiwrsz.Add(_kod) 'MIASTO
                                                                                 liczba_dodanych += 1
 
@@ -377,6 +377,7 @@ Public Class Form1
 
                     If Tag_wyjscie = True Then
                         JK_Progres_Ukryj(JK_Progres)
+                        sr.Close()
                         Exit Sub
                     End If
 

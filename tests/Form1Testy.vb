@@ -74,9 +74,13 @@ Public Class Form1Testy
     Public Sub Wczytanie_pliku_wlacza_import()
         S.NaUI(Sub()
                    Using f = Start()
-                       Wczytaj(f, Wiersz("W/1", "1111111111"), Wiersz("W/2", "2222222222"))
-                       Assert.Equal("Rozpocznij import, liczba faktur: 2", f.Button_Zapisz.Text)
+                       Wczytaj(f, Wiersz("W/1", "1111111111"), Wiersz("W/2", ""), Wiersz("W/3", "").Replace("<C8></C8>", "<C8/>"))
+                       Assert.Equal("Rozpocznij import, liczba faktur: 3", f.Button_Zapisz.Text)
                        Assert.True(f.Button_Zapisz.Enabled)
+                       ' An empty or self-closing tax number keeps its place, so later fields stay where they belong.
+                       For Each w As ArrayList In f.tbl_Faktury.GetRange(1, 2)
+                           Assert.Equal({"", "Paliwo"}, {w(7), w(8)})
+                       Next
                    End Using
                End Sub)
     End Sub
