@@ -116,7 +116,7 @@ Public Class Form1
 
                     Dim licznik As Integer = 0
                     While True
-                        Dim wiwrsz As New ArrayList
+                        Dim pola_wiersza As New ArrayList
                         licznik += 1
                         JK_Progres.Label.Text = "Wczytywanie faktur: " + CStr(licznik)
                         If InStr(_text, "<R>") > 0 Then
@@ -127,17 +127,17 @@ Public Class Form1
                                 Try
                                     My.Application.DoEvents()
 
-                                    Dim _don As Integer
+                                    Dim koniec_wiersza As Integer
 
                                     Dim Wiersz As String
                                     ' Zero or -1 when no "</R>" follows, which ends the read. The
                                     ' row text stops just before the closing tag.
-                                    _don = InStr(_text, "</R>") - 1
-                                    If _don > 0 Then
-                                        Wiersz = Mid(_text, 1, _don).Trim
+                                    koniec_wiersza = InStr(_text, "</R>") - 1
+                                    If koniec_wiersza > 0 Then
+                                        Wiersz = Mid(_text, 1, koniec_wiersza).Trim
                                         ' The rest starts at the ">" of "</R>"; the next pass cuts
                                         ' that off at the next "<R>".
-                                        _text = Mid(_text, _don + Len("</R>")).Trim
+                                        _text = Mid(_text, koniec_wiersza + Len("</R>")).Trim
 
                                         ' Each pass consumes one "<...>" tag. Opening tags with a
                                         ' listed name add their text. The row's own R tag, closing
@@ -156,13 +156,13 @@ Public Class Form1
                                                 ' which aborts the whole load as a decoding error.
                                                 Tag = Mid(Wiersz, 1, gdzie - 1).Trim
                                                 tekst = Mid(Wiersz, gdzie + 1).Trim
-                                                Dim dowhere As Object
-                                                dowhere = InStr(tekst, "</")
+                                                Dim koniec_tekstu As Integer
+                                                koniec_tekstu = InStr(tekst, "</")
                                                 ' A listed element with no text before its "</"
                                                 ' adds an empty entry, so later entries keep their
                                                 ' positions in the row.
-                                                If dowhere > 0 Then
-                                                    tekst = Mid(tekst, 1, dowhere - 1).Trim
+                                                If koniec_tekstu > 0 Then
+                                                    tekst = Mid(tekst, 1, koniec_tekstu - 1).Trim
                                                     If InStr(tekst, "<![CDATA[") > 0 Then
                                                         tekst = tekst.Replace("<![CDATA[", "").Replace("]]>", "")
                                                         tekst = tekst.Trim
@@ -170,9 +170,9 @@ Public Class Form1
                                                     End If
                                                     Select Case Tag
                                                         Case "C1"
-                                                            wiwrsz.Add(tekst)
+                                                            pola_wiersza.Add(tekst)
                                                         Case "C2"
-                                                            wiwrsz.Add(tekst)
+                                                            pola_wiersza.Add(tekst)
                                                         Case "C3"
                                                             '3 dla europy, 4 dla polski, 5 dla usakanady - kod "XXXXXXXX XXXXX ULICA xx/xx CITY, Alabama, United State of America " 
                                                             oo()
@@ -197,29 +197,29 @@ Public Class Form1
                                                                                 ' "00-950 WARSZAWA UL. POLNA 1" gives "00-950",
                                                                                 ' "WARSZAWA", "UL. POLNA 1".
                                                                                 _kod = Mid(tekst, 1, 6).Trim
-                                                                                wiwrsz.Add(_kod) 'POSTION
+                                                                                pola_wiersza.Add(_kod) 'POSTION
                                                                                 liczba_dodanych += 1
                                                                                 _kod = Mid(tekst.Trim, 7).Trim
                                                                                 ' If the remainder has no space, the second entry is
                                                                                 ' "" and the third becomes the whole text.
                                                                                 _kod = Mid(_kod, 1, InStr(_kod.Trim, " "c)).Trim
-                                                                                wiwrsz.Add(_kod) 'KOD
+                                                                                pola_wiersza.Add(_kod) 'KOD
                                                                                 liczba_dodanych += 1
                                                                                 Dim _zn As String = _kod
                                                                                 ' The third entry starts after the first occurrence
                                                                                 ' of the second entry anywhere in the text.
                                                                                 _kod = Mid(tekst, InStr(tekst, _zn) + _zn.Length).Trim
-                                                                                wiwrsz.Add(_kod) 'NAZWA
+                                                                                pola_wiersza.Add(_kod) 'NAZWA
                                                                             Catch ex As Exception
                                                                                 If liczba_dodanych = 0 Then
-                                                                                    wiwrsz.Add("") 'KOD POCZTOWY
-                                                                                    wiwrsz.Add("") 'MIASTO
-                                                                                    wiwrsz.Add(_kod)
+                                                                                    pola_wiersza.Add("") 'KOD POCZTOWY
+                                                                                    pola_wiersza.Add("") 'MIASTO
+                                                                                    pola_wiersza.Add(_kod)
                                                                                 ElseIf liczba_dodanych = 1 Then
-                                                                                    wiwrsz.Add("") 'MIASTO
-                                                                                    wiwrsz.Add(_kod)
+                                                                                    pola_wiersza.Add("") 'MIASTO
+                                                                                    pola_wiersza.Add(_kod)
                                                                                 Else
-                                                                                    wiwrsz.Add(_kod)
+                                                                                    pola_wiersza.Add(_kod)
                                                                                 End If
                                                                             End Try
                                                                         Else
@@ -231,27 +231,27 @@ Public Class Form1
                                                                                 ' 1" in that order. Only the first comma counts.
                                                                                 _kod = Mid(tekst, InStr(tekst, ",") + 1).Trim
                                                                                 _kod = Mid(_kod, 1, InStr(_kod, " ")).Trim
-                                                                                wiwrsz.Add(_kod) 'KOD POCZTOWY
+                                                                                pola_wiersza.Add(_kod) 'KOD POCZTOWY
                                                                                 liczba_dodanych += 1
 
                                                                                 _kod = Mid(tekst, InStr(tekst, ",") + 1).Trim
                                                                                 _kod = Mid(_kod, InStr(_kod, " ") + 1).Trim
-                                                                                wiwrsz.Add(_kod) 'MIASTO
+                                                                                pola_wiersza.Add(_kod) 'MIASTO
                                                                                 liczba_dodanych += 1
 
                                                                                 _kod = Mid(tekst, 1, InStr(tekst, ",") - 1).Trim
-                                                                                wiwrsz.Add(_kod) 'ULICA
+                                                                                pola_wiersza.Add(_kod) 'ULICA
                                                                             Catch ex As Exception
 
                                                                                 If liczba_dodanych = 0 Then
-                                                                                    wiwrsz.Add("") 'KOD POCZTOWY
-                                                                                    wiwrsz.Add("") 'MIASTO
-                                                                                    wiwrsz.Add(_kod)
+                                                                                    pola_wiersza.Add("") 'KOD POCZTOWY
+                                                                                    pola_wiersza.Add("") 'MIASTO
+                                                                                    pola_wiersza.Add(_kod)
                                                                                 ElseIf liczba_dodanych = 1 Then
-                                                                                    wiwrsz.Add("") 'MIASTO
-                                                                                    wiwrsz.Add(_kod)
+                                                                                    pola_wiersza.Add("") 'MIASTO
+                                                                                    pola_wiersza.Add(_kod)
                                                                                 Else
-                                                                                    wiwrsz.Add(_kod)
+                                                                                    pola_wiersza.Add(_kod)
                                                                                 End If
 
                                                                             End Try
@@ -267,73 +267,73 @@ Public Class Form1
                                                                             ' and the whole text.
                                                                             _kod = Mid(tekst, InStr(tekst.Trim, "^") + 1).Trim
                                                                             _kod = Mid(_kod, 1, InStr(_kod.Trim, "^") - 1).Trim
-                                                                            wiwrsz.Add(_kod) 'KOD POCZTOWY
+                                                                            pola_wiersza.Add(_kod) 'KOD POCZTOWY
                                                                             liczba_dodanych += 1
                                                                             _kod = Mid(tekst, InStrRev(tekst, "^") + 1).Trim
-                                                                            wiwrsz.Add(_kod) 'MIASTO
+                                                                            pola_wiersza.Add(_kod) 'MIASTO
                                                                             liczba_dodanych += 1
                                                                             _kod = Mid(tekst, 1, InStr(tekst, "^") - 1).Trim
-                                                                            wiwrsz.Add(_kod) 'ULICA
+                                                                            pola_wiersza.Add(_kod) 'ULICA
                                                                         Catch ex As Exception
 
                                                                             If liczba_dodanych = 0 Then
-                                                                                wiwrsz.Add("") 'KOD POCZTOWY
-                                                                                wiwrsz.Add("") 'MIASTO
-                                                                                wiwrsz.Add(_kod)
+                                                                                pola_wiersza.Add("") 'KOD POCZTOWY
+                                                                                pola_wiersza.Add("") 'MIASTO
+                                                                                pola_wiersza.Add(_kod)
                                                                             ElseIf liczba_dodanych = 1 Then
-                                                                                wiwrsz.Add("") 'MIASTO
-                                                                                wiwrsz.Add(_kod)
+                                                                                pola_wiersza.Add("") 'MIASTO
+                                                                                pola_wiersza.Add(_kod)
                                                                             Else
-                                                                                wiwrsz.Add(_kod)
+                                                                                pola_wiersza.Add(_kod)
                                                                             End If
                                                                         End Try
                                                                     ElseIf _TypKodowaniaAdresu = "-1" Then
-                                                                        wiwrsz.Add("") 'KOD POCZTOWY
-                                                                        wiwrsz.Add("") 'MIASTO
-                                                                        wiwrsz.Add(tekst) 'ULICA
+                                                                        pola_wiersza.Add("") 'KOD POCZTOWY
+                                                                        pola_wiersza.Add("") 'MIASTO
+                                                                        pola_wiersza.Add(tekst) 'ULICA
                                                                     End If
 
 
                                                                 Else
-                                                                    wiwrsz.Add("") 'KOD POCZTOWY
-                                                                    wiwrsz.Add("") 'MIASTO
-                                                                    wiwrsz.Add(tekst)
+                                                                    pola_wiersza.Add("") 'KOD POCZTOWY
+                                                                    pola_wiersza.Add("") 'MIASTO
+                                                                    pola_wiersza.Add(tekst)
                                                                 End If
                                                             Catch ex As Exception
-                                                                wiwrsz.Add("") 'KOD POCZTOWY
-                                                                wiwrsz.Add("") 'MIASTO
-                                                                wiwrsz.Add(tekst)
+                                                                pola_wiersza.Add("") 'KOD POCZTOWY
+                                                                pola_wiersza.Add("") 'MIASTO
+                                                                pola_wiersza.Add(tekst)
                                                             End Try
 
 
                                                         Case "C4"
                                                             '4 dla polski
-                                                            wiwrsz.Add(tekst)
+                                                            pola_wiersza.Add(tekst)
                                                         Case "C5"
                                                             '5 dla usa kanady
-                                                            wiwrsz.Add(tekst)
+                                                            pola_wiersza.Add(tekst)
                                                         Case "C8"
                                                             ' 8 - nip
-                                                            wiwrsz.Add(tekst)
+                                                            pola_wiersza.Add(tekst)
                                                         Case "C9"
                                                             '9 - tresc produktu
-                                                            wiwrsz.Add(tekst)
+                                                            pola_wiersza.Add(tekst)
                                                         Case "C10"
                                                             '10 - liczba sztuk
-                                                            wiwrsz.Add(tekst)
+                                                            pola_wiersza.Add(tekst)
                                                         Case "C11"
-                                                            wiwrsz.Add(tekst)
+                                                            pola_wiersza.Add(tekst)
                                                         Case "C12"
                                                             '12 - VAT% dla produktu - xxx
-                                                            wiwrsz.Add(tekst)
+                                                            pola_wiersza.Add(tekst)
                                                         Case "C13"
                                                             '13 - kwota dla produktu - xxx
-                                                            wiwrsz.Add(tekst)
+                                                            pola_wiersza.Add(tekst)
                                                         ' K_21 adds two entries, its text and an Integer 0,
                                                         ' so later positions in the row count it twice.
                                                         Case "K_21"
-                                                            wiwrsz.Add(tekst)
-                                                            wiwrsz.Add(0)
+                                                            pola_wiersza.Add(tekst)
+                                                            pola_wiersza.Add(0)
                                                         Case Else
                                                             Dim jk00 As Object = 0
 
@@ -365,7 +365,7 @@ Public Class Form1
                                 End Try
                                 If Tag_wyjscie = True Then Exit While
 
-                                tbl_Faktury.Add(wiwrsz)
+                                tbl_Faktury.Add(pola_wiersza)
                                 liczba_faktur += 1
                             Else
                                 Exit While
@@ -478,7 +478,7 @@ Public Class Form1
         Zapisz_PLIK()
     End Sub
 
-    Private Sub ComboBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
+    Private Sub ComboBox_Bazy_Wielofirmowosc_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
         ' The database switch runs only when _Licencja_WersjaNr is above 1; otherwise a new
         ' selection changes nothing here.
         If _Licencja_WersjaNr > 1 Then
