@@ -3,8 +3,4 @@ Public Module Module_JK_Funkcje
     Public Function JK_Kr(tekst As String, _Koduj As Boolean) As String
         Return String.Concat(tekst.Select(Function(znak) Hex(AscW(znak) Xor &H4A4B).PadLeft(4, "0"c)))
     End Function
-
-    ''' <summary>Does nothing.</summary>
-    Public Sub oo()
-    End Sub
 End Module

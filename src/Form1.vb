@@ -93,8 +93,6 @@ Public Class Form1
         If OpenFileDialog1.FileName <> "*.xml" Then
             JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
             Try
-                Dim myEncoding As System.Text.Encoding
-                myEncoding = System.Text.Encoding.GetEncoding("Windows-1250")
                 ' The reader uses its default UTF-8 decoding with byte-order-mark detection.
                 Dim sr As New System.IO.StreamReader(OpenFileDialog1.FileName)
                 Dim _text As String
@@ -111,8 +109,6 @@ Public Class Form1
                     ' Other self-closing elements are read as empty ones.
                     _text = System.Text.RegularExpressions.Regex.Replace(_text, "<(\w+)\s*/>", "<$1></$1>")
                     Dim _TypKodowaniaAdresu As String = Rejestr_Odczytaj("Typ kodowania adresu", False).ToString.Trim
-                    Dim _czy_tns_jest As Boolean = InStr(_text, "<tns:") > 0
-                    Dim _czy_nsvat_jest As Boolean = InStr(_text, "<nsvat:") > 0
 
                     Dim licznik As Integer = 0
                     While True
@@ -141,8 +137,8 @@ Public Class Form1
 
                                         ' Each pass consumes one "<...>" tag. Opening tags with a
                                         ' listed name add their text. The row's own R tag, closing
-                                        ' tags and other tags fall to Case Else, so entries appear
-                                        ' in the order the tags occur in the row.
+                                        ' tags and other tags add nothing, so entries appear in the
+                                        ' order the tags occur in the row.
                                         While True
                                             Dim Tag As String
                                             Dim tekst As String
@@ -175,7 +171,6 @@ Public Class Form1
                                                             pola_wiersza.Add(tekst)
                                                         Case "C3"
                                                             '3 dla europy, 4 dla polski, 5 dla usakanady - kod "XXXXXXXX XXXXX ULICA xx/xx CITY, Alabama, United State of America " 
-                                                            oo()
                                                             ' In modes "0", "1" and "-1", and for BRAK, every
                                                             ' path adds exactly three entries: postal code, city
                                                             ' and street. Parsing that fails part way is padded
@@ -197,19 +192,18 @@ Public Class Form1
                                                                                 ' "00-950 WARSZAWA UL. POLNA 1" gives "00-950",
                                                                                 ' "WARSZAWA", "UL. POLNA 1".
                                                                                 _kod = Mid(tekst, 1, 6).Trim
-                                                                                pola_wiersza.Add(_kod) 'POSTION
+                                                                                pola_wiersza.Add(_kod) 'KOD POCZTOWY
                                                                                 liczba_dodanych += 1
                                                                                 _kod = Mid(tekst.Trim, 7).Trim
                                                                                 ' If the remainder has no space, the second entry is
                                                                                 ' "" and the third becomes the whole text.
                                                                                 _kod = Mid(_kod, 1, InStr(_kod.Trim, " "c)).Trim
-                                                                                pola_wiersza.Add(_kod) 'KOD
+                                                                                pola_wiersza.Add(_kod) 'MIASTO
                                                                                 liczba_dodanych += 1
-                                                                                Dim _zn As String = _kod
                                                                                 ' The third entry starts after the first occurrence
                                                                                 ' of the second entry anywhere in the text.
-                                                                                _kod = Mid(tekst, InStr(tekst, _zn) + _zn.Length).Trim
-                                                                                pola_wiersza.Add(_kod) 'NAZWA
+                                                                                _kod = Mid(tekst, InStr(tekst, _kod) + _kod.Length).Trim
+                                                                                pola_wiersza.Add(_kod) 'ULICA
                                                                             Catch ex As Exception
                                                                                 If liczba_dodanych = 0 Then
                                                                                     pola_wiersza.Add("") 'KOD POCZTOWY
@@ -334,14 +328,7 @@ Public Class Form1
                                                         Case "K_21"
                                                             pola_wiersza.Add(tekst)
                                                             pola_wiersza.Add(0)
-                                                        Case Else
-                                                            Dim jk00 As Object = 0
-
                                                     End Select
-                                                Else
-                                                    Dim ksiemnr As Object = Tag
-
-                                                    oo()
                                                 End If
 
                                             Else
@@ -482,7 +469,7 @@ Public Class Form1
         ' The database switch runs only when _Licencja_WersjaNr is above 1; otherwise a new
         ' selection changes nothing here.
         If _Licencja_WersjaNr > 1 Then
-            Dim skrot As String() = ComboBox_Bazy_Wielofirmowosc.Text.Split(CChar(";"))
+            Dim skrot As String() = ComboBox_Bazy_Wielofirmowosc.Text.Split(";"c)
             ' The combo text is split on ";" and its second part becomes Initial Catalog, e.g.
             ' "Firma ABC;BazaABC" gives Initial Catalog=BazaABC. Text with no ";" makes skrot(1)
             ' throw.
