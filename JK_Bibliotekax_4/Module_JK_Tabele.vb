@@ -39,7 +39,7 @@ Public Module Module_JK_Tabele
                     Tabela_WykonajPolecenie_Baza_Command.Connection = Connection_Baza
                     Tabela_WykonajPolecenie_Baza_Command.CommandTimeout = 15
                     Tabela_WykonajPolecenie_Baza_Command.CommandType = CommandType.Text
-                    Tabeal_STAT()
+                    Tabela_STAT()
                     forma.Tag = True
                     Exit Sub
                 Catch ex As Exception
@@ -58,7 +58,7 @@ Public Module Module_JK_Tabele
     End Sub
 
     ''' <summary>Loads from the company database the payment forms and the id of !NIEOKREŚLONY!.</summary>
-    Public Sub Tabeal_STAT()
+    Public Sub Tabela_STAT()
         Dim cmd As SqlClient.SqlCommand = Tabela_WykonajPolecenie_Baza_Command
         cmd.Parameters.Clear()
         cmd.CommandText = "SELECT FPl_FPlId, FPl_Nazwa FROM CDN.FormyPlatnosci"

@@ -1,6 +1,6 @@
 Imports System.Math
 Imports JK_Bibliotekax_4.Module_JK_Tabele
-Imports JK_Bibliotekax_4.module_jk_progres
+Imports JK_Bibliotekax_4.Module_JK_Progres
 Imports JK_Bibliotekax_4.Module_JK_Funkcje
 Imports JK_Bibliotekax_4.Module_Komunikat
 Imports JK_Bibliotekax_4.JK_Rejestry
@@ -490,7 +490,7 @@ Public Class Form1
             Tabela_WykonajPolecenie_Baza_Command.CommandTimeout = 15
             Tabela_WykonajPolecenie_Baza_Command.CommandType = CommandType.Text
 
-            Tabeal_STAT()
+            Tabela_STAT()
         End If
     End Sub
 End Class
