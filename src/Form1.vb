@@ -401,6 +401,7 @@ Public Class Form1
         Dim forma As Object = DBNull.Value
         Dim nazwa_formy As String = Rejestr_Odczytaj("Ustawiaj formę płatności na <gotówka/przelew/kredyt>", False).ToString.Trim
         If Formy_Platnosci.ContainsKey(nazwa_formy) Then forma = Formy_Platnosci(nazwa_formy)
+        Dim nip_nieokreslony As String = _Nip_Nieokreslony.Replace("-", "").Replace(" ", "")
         Dim cmd As SqlClient.SqlCommand = Tabela_WykonajPolecenie_Baza_Command
         JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
         Try
@@ -411,7 +412,7 @@ Public Class Form1
 
                 Dim nip As String = wiersz(7).ToString.Replace("-", "").Replace(" ", "")
                 Dim podmiot As Object = _Nieokreslony_ID
-                If nip <> "" And nip <> _Nip_Nieokreslony.Replace("-", "").Replace(" ", "") Then
+                If nip <> "" And nip <> nip_nieokreslony Then
                     cmd.CommandText = "SELECT Knt_KntId FROM CDN.Kontrahenci WHERE REPLACE(REPLACE(Knt_Nip, '-', ''), ' ', '') = @nip"
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@nip", nip)
